@@ -251,7 +251,7 @@ Public Class LegStr
         ritorno = 1
         Try
 
-            Using sr As New IO.StreamReader(dirlav & "\struttur.str")
+            Using sr As New IO.StreamReader(dirlav & "\" & nomfil)
 
                 riga = sr.ReadLine()
                 ' InStr is 1-based. The release text is everything left of "release" minus the

@@ -820,7 +820,7 @@ Public Class LegStr
         Catch ex As Exception
 
             If visualizzaerrore = 1 Then
-                MsgBox("Errore in lettura del file STRUTTUR.STR" & Chr(13) & sezio _
+                MsgBox("Errore in lettura del file " & UCase(nomfil) & Chr(13) & sezio _
              & Chr(13) & "Try: " & ex.Message, 48, TITOLOMSG)
             End If
             ritorno = 0

@@ -269,7 +269,7 @@ Public Class LegStr
                         m3d_nco = Valore_(riga, " ")
                     Else
                         MsgBox("Rilevata release precedente alla 4.01 :" & Chr(13) & _
-                        "occorre aprire e risalvare la struttura dall'AMBIENTE GRAFICO (DOL3D).", 48, TITOLOMSG)
+                        "occorre aprire e risalvare la struttura dall'AMBIENTE GRAFICO (DOL3D).", MsgBoxStyle.Exclamation, TITOLOMSG)
                         sr.Close()
                         ' Any path that aborts sets ritorno to 0. ritorno was set to 1 at entry,
                         ' so it stays 1 only on normal completion or the preview early exit.
@@ -821,7 +821,7 @@ Public Class LegStr
 
             If visualizzaerrore = 1 Then
                 MsgBox("Errore in lettura del file " & UCase(nomfil) & Chr(13) & sezio _
-             & Chr(13) & "Try: " & ex.Message, 48, TITOLOMSG)
+             & Chr(13) & "Try: " & ex.Message, MsgBoxStyle.Exclamation, TITOLOMSG)
             End If
             ritorno = 0
             Exit Sub

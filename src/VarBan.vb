@@ -43,7 +43,7 @@ Public Module VarBan
 
         If visualizzaerrore = 1 Then
             MsgBox("Superata la dimensione massima:" & Chr(13) & descrizione & Chr(13) & _
-            "numero " & numero & " oltre il massimo di " & massimo, 48, TITOLOMSG)
+            "numero " & numero & " oltre il massimo di " & massimo, MsgBoxStyle.Exclamation, TITOLOMSG)
         End If
         controlloDimMax_ = 0
 

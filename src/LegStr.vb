@@ -100,9 +100,9 @@ Public Class LegStr
     '#####################
     'ASSOCIAZIONE SOLAI/nodi soggetti a carco strutture sociali
     Public m3d_nrocso As Integer
-    Public m3d_nsocso(1000) As Integer
-    Public m3d_pcscso(1000) As Integer
-    Public m3d_pcocso(1000) As Integer
+    Public m3d_nsocso(M3D012) As Integer
+    Public m3d_pcscso(M3D012) As Integer
+    Public m3d_pcocso(M3D012) As Integer
 
     '#####################
     'TRAVI

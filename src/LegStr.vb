@@ -1221,11 +1221,11 @@ Public Class LegStr
     ''' Y is built from the shell normal and X, so it lies in the shell plane at right angles to X.
     ''' </summary>
     Public Sub versoreguscioY(pungus As Integer, v() As Double)
-        Dim ux(2), uy(2) As Double
+        Dim ux(2), uz(2) As Double
 
         versoreguscioX(pungus, ux)
-        versoreguscioZ(pungus, uy)
-        VettoriSpazio_cond.ProdottoVettoriale(uy, ux, v, 0)
+        versoreguscioZ(pungus, uz)
+        VettoriSpazio_cond.ProdottoVettoriale(uz, ux, v, 0)
 
     End Sub
 

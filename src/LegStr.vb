@@ -246,7 +246,7 @@ Public Class LegStr
                      Optional ByVal visualizzaerrore As Integer = 1, Optional ByVal peranteprima As Integer = 0)
 
         Dim riga As String, iret As Integer, sezio As String = "inizio"
-        Dim i As Integer, j As Integer, ic As Integer, il As Integer, in1 As Integer, in2 As Integer
+        Dim i As Integer, j As Integer, ic As Integer, il As Integer, in1 As Integer
 
         ritorno = 1
         Try
@@ -358,7 +358,7 @@ Public Class LegStr
                         m3d_colast(i) = Valore_(riga, " ")
 
                         riga = sr.ReadLine
-                        m3d_nomast(i) = (Valore_(riga, " "))
+                        m3d_nomast(i) = Valore_(riga, " ")
                         m3d_punsez(i) = Valore_(riga, " ")
 
                         m3d_punsvi(i) = Valore_(riga, " ")
@@ -594,7 +594,7 @@ Public Class LegStr
                 ' Nothing at end of file.
                 Do While riga IsNot Nothing
                     sezio = "lettura per capitolo"
-                    If InStr((riga), "[travi]") > 0 Then
+                    If InStr(riga, "[travi]") > 0 Then
 
                         sezio = "dati travi"
                         ' The beam count is read from the tag line itself.
@@ -629,7 +629,7 @@ Public Class LegStr
                             riga = sr.ReadLine
                         Next i
 
-                    ElseIf InStr((riga), "[pilastri]") > 0 Then
+                    ElseIf InStr(riga, "[pilastri]") > 0 Then
 
                         sezio = "dati pilastri"
                         m3d_pilnro = Valore_(riga, " ")
@@ -657,7 +657,7 @@ Public Class LegStr
                         Next i
 
 
-                    ElseIf InStr((riga), "[macrogusci]") > 0 Then
+                    ElseIf InStr(riga, "[macrogusci]") > 0 Then
 
                         sezio = "dati macrogusci"
                         m3d_mgunro = Valore_(riga, " ")

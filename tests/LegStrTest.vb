@@ -1,4 +1,4 @@
-' Un test per ogni lavoro di LegStr (../shared/jobs.md), poi i casi d'errore della lettura.
+' Un test per ogni lavoro di LegStr, poi i casi d'errore della lettura.
 ' Tutti passano visualizzaerrore = 0: nessun messaggio a video.
 Public Class LegStrTest
 
